@@ -1,3 +1,5 @@
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
 ''' <summary>The format loaded and the handler joined to it as the example joins them.</summary>
 Public Class Edd
     Public ReadOnly Efd As New EddFormatDefinition(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "MILEREN.xsd"))
