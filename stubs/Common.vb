@@ -36,7 +36,9 @@ Namespace EarthSoft.Common
 
     ''' <summary>Per-user values that last between runs, in a file of the working folder.</summary>
     Public Class CurrentUser
-        Private Shared ReadOnly FileName As String = Path.Combine(Settings.GetLocalWorkingFolder(), "CurrentUser.txt")
+        Private Shared Function FileName() As String
+            Return Path.Combine(Settings.GetLocalWorkingFolder(), "CurrentUser.txt")
+        End Function
 
         Public Shared Function GetCurrentUser() As CurrentUser
             Return New CurrentUser()
