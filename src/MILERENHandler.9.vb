@@ -238,9 +238,8 @@ Partial Public Class MILERENHandler
         End With
 
         Dim dt As DateTime = DateTime.Now
-        ' hh is the 12-hour hour with no AM/PM marker. For example, an export at 13:05:09 gives a
-        ' stamp ending "010509".
-        Dim dte As String = dt.ToString("MMddyyyyhhmmss")
+        ' HH is the 24-hour hour. For example, an export at 13:05:09 gives a stamp ending "130509".
+        Dim dte As String = dt.ToString("MMddyyyyHHmmss")
 
         ' The file name is "stamp.facility code.format name".
         Return String.Format("{0}.{1}.{2}", dte, Pkg.Connection.SelectedFacility.Code, Efd.Name)
