@@ -55,7 +55,7 @@ Partial Public Class MILERENHandler
             ' Routing goes by the bound table's name. Tables not listed get no dependent
             ' re-checks.
             Select Case CType(e.Cell.Row.ListObject, DataRowView).DataView.Table.TableName
-                Case "SOLRELIX_BasicLOC"
+                Case "SOLRELIX_BasicLOC_v1"
                     SOLRELIX_BasicLOC_Refresh(sender, e, edp)
                 Case "SOLRELIX_BasicCHEM_v1"
                     SOLRELIX_BasicCHEM_Refresh(sender, e, edp)
