@@ -25,8 +25,7 @@ Partial Public Class MILERENHandler
                   _formatDefinition.package.Tables("dt_action_level_parameter").Rows.Count = 0 OrElse
                   dr.IsNull("cas_rn") OrElse dr.IsNull("result_value") OrElse
                   Not Double.TryParse(dr("result_value").ToString, resultValue) Then
-                    ' This path clears error 13, not 16.
-                    RemoveError(e.Row, e.Row.Table.Columns("result_value"), CType(13, EddErrors)) '-- NULLs and tables mis-named
+                    RemoveError(e.Row, e.Row.Table.Columns("result_value"), CType(16, EddErrors)) '-- NULLs and tables mis-named
                     Exit Sub
                 End If
 
