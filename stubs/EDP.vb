@@ -415,10 +415,7 @@ End Namespace
 Namespace EarthSoft.EDP.Checks
 
     Public Class Result
-        Private ReadOnly handler As EddCustomHandler
-
         Public Sub New(handler As EddCustomHandler)
-            Me.handler = handler
         End Sub
     End Class
 
