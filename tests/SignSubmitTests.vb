@@ -57,7 +57,34 @@ Public Class SignSubmitTests
     End Sub
 
     <Fact>
+    Public Sub SaveWritesTheSignedEddWhereTheSaveDialogSays()
+        Find(Of TextBox)("txtUser").Text = "ann"
+        Find(Of TextBox)("txtPassword").Text = "secret"
+        Find(Of TextBox)("txtFacilityId").Text = "F1"
+        Dim name As String = Path.Combine(Directory.CreateDirectory(inbox).FullName, "signed")
+        Dim timer As New Timer With {.Interval = 300}
+        AddHandler timer.Tick,
+            Sub()
+                Dim saver As Form = Application.OpenForms.Cast(Of Form).FirstOrDefault(Function(f) f.Text = "Save Data File As")
+                If saver Is Nothing Then Return
+                timer.Stop()
+                saver.Controls.OfType(Of ComboBox).First(Function(c) c.DropDownStyle = ComboBoxStyle.DropDown).Text = name
+                saver.Controls.OfType(Of Button).First(Function(b) b.Text = "Save").PerformClick()
+            End Sub
+        timer.Start()
+
+        Assert.Equal("EDD Signed and Saved", Click("btnSave"))
+        Assert.True(File.Exists(name & ".zip"))
+        Dim reopened As New Edd()
+        Assert.True(reopened.Handler.Open(name & ".zip", reopened.Efd))
+        Assert.Equal("MW-01", reopened.Efd.Tables("EPAR2SMP_v1").Rows(0)("sys_loc_code"))
+    End Sub
+
+    <Fact>
     Public Sub SubmitSendsTheSignedEddAndRemembersTheUser()
+        For n As Integer = 1 To 300
+            edd.Add("EPAR2SMP_v1", "sys_sample_code=" & Guid.NewGuid().ToString("N"), "sample_type_code=N", "sys_loc_code=" & Guid.NewGuid().ToString("N"))
+        Next
         Find(Of ComboBox)("cbSubmitURL").Text = StartServer()
         Find(Of TextBox)("txtUser").Text = "ann"
         Find(Of TextBox)("txtPassword").Text = "secret"
@@ -67,9 +94,11 @@ Public Class SignSubmitTests
         Assert.Contains("successfully submitted", Click("btnSubmit"))
         Dim stored As String = Directory.GetFiles(inbox).Single()
         Assert.EndsWith(".F1.MILEREN.zip", stored)
+        Assert.True(New FileInfo(stored).Length > 2 * 4096)
         Dim reopened As New Edd()
         Assert.True(reopened.Handler.Open(stored, reopened.Efd))
         Assert.Equal("MW-01", reopened.Efd.Tables("EPAR2SMP_v1").Rows(0)("sys_loc_code"))
+        Assert.Equal(301, reopened.Efd.Tables("EPAR2SMP_v1").Rows.Count)
 
         Using again As SignSubmit = Show()
             Assert.Equal("ann", Find(Of TextBox)("txtUser", again).Text)
