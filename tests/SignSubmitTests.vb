@@ -32,6 +32,12 @@ Public Class SignSubmitTests
         Return EarthSoft.Common.Message.Shown.LastOrDefault()
     End Function
 
+    Private Sub FillIn(password As String)
+        Find(Of TextBox)("txtUser").Text = "ann"
+        Find(Of TextBox)("txtPassword").Text = password
+        Find(Of TextBox)("txtFacilityId").Text = "F1"
+    End Sub
+
     ''' <summary>Starts the submit server on a free port of this machine; returns its URL.</summary>
     Private Function StartServer() As String
         Dim users As String = Path.GetTempFileName()
@@ -58,9 +64,7 @@ Public Class SignSubmitTests
 
     <Fact>
     Public Sub SaveWritesTheSignedEddWhereTheSaveDialogSays()
-        Find(Of TextBox)("txtUser").Text = "ann"
-        Find(Of TextBox)("txtPassword").Text = "secret"
-        Find(Of TextBox)("txtFacilityId").Text = "F1"
+        FillIn("secret")
         Dim name As String = Path.Combine(Directory.CreateDirectory(inbox).FullName, "signed")
         Dim timer As New Timer With {.Interval = 300}
         AddHandler timer.Tick,
@@ -86,9 +90,7 @@ Public Class SignSubmitTests
             edd.Add("EPAR2SMP_v1", "sys_sample_code=" & Guid.NewGuid().ToString("N"), "sample_type_code=N", "sys_loc_code=" & Guid.NewGuid().ToString("N"))
         Next
         Find(Of ComboBox)("cbSubmitURL").Text = StartServer()
-        Find(Of TextBox)("txtUser").Text = "ann"
-        Find(Of TextBox)("txtPassword").Text = "secret"
-        Find(Of TextBox)("txtFacilityId").Text = "F1"
+        FillIn("secret")
         Find(Of CheckBox)("chkSavePassword").Checked = True
 
         Assert.Contains("successfully submitted", Click("btnSubmit"))
@@ -108,9 +110,7 @@ Public Class SignSubmitTests
 
     <Fact>
     Public Sub SubmitChecksTheUrlAndTheServerRefusesAWrongPassword()
-        Find(Of TextBox)("txtUser").Text = "ann"
-        Find(Of TextBox)("txtPassword").Text = "wrong"
-        Find(Of TextBox)("txtFacilityId").Text = "F1"
+        FillIn("wrong")
         Find(Of ComboBox)("cbSubmitURL").Text = ""
         Assert.Equal("Invalid URL", Click("btnSubmit"))
 
