@@ -238,9 +238,10 @@ Partial Public Class MILERENHandler
             With e.Row
                 Try
                     ' The parent sample row is cached across calls and looked up again only when
-                    ' sys_sample_code changes. Rows processed in sample order avoid repeated
-                    ' lookups.
-                    If (sampleRow Is Nothing OrElse Not sampleRow.Item("sys_sample_code").ToString.Equals(.Item("sys_sample_code"))) Then
+                    ' sys_sample_code changes or the cached row was deleted. Rows processed in
+                    ' sample order avoid repeated lookups.
+                    If (sampleRow Is Nothing OrElse sampleRow.RowState = DataRowState.Deleted OrElse sampleRow.RowState = DataRowState.Detached OrElse _
+                        Not sampleRow.Item("sys_sample_code").ToString.Equals(.Item("sys_sample_code"))) Then
                         sampleRow = relation.GetParentRow(e.Row)
                         ' With no parent sample, the row's date error state is left unchanged.
                         If IsNothing(sampleRow) Then
@@ -368,15 +369,15 @@ Partial Public Class MILERENHandler
     End Sub
 
     Friend Sub ERR24(ByVal e As System.Data.DataColumnChangeEventArgs)
-        ' An empty or null parent_sample_code is not checked.
+        ' An empty or null parent_sample_code is not checked, and clears an earlier error.
         If Not e.Row.Item("parent_sample_code").ToString() = "" Then
             ' The parent must exist as a sys_sample_code in the same chemistry table.
             If SOLRELIX_BasicCHEM_v1.[Select]("sys_sample_code='" & e.Row.Item("parent_sample_code").ToString.Replace("'", "''") & "'").Length = 0 Then
                 AddError(e.Row, e.Row.Table.Columns("parent_sample_code"), EarthSoft.EDP.EddErrors.MatchesParentFromOtherTables)
                 Return
             End If
-            RemoveError(e.Row, e.Row.Table.Columns("parent_sample_code"), EarthSoft.EDP.EddErrors.MatchesParentFromOtherTables)
         End If
+        RemoveError(e.Row, e.Row.Table.Columns("parent_sample_code"), EarthSoft.EDP.EddErrors.MatchesParentFromOtherTables)
     End Sub
 
 #End Region

@@ -518,9 +518,10 @@ Partial Public Class MILERENHandler
                                 Dim sysSampleCode As String = edgeSam.Item("sys_sample_code").ToString
                                 Dim temp As Integer
                                 ' A soil code such as "MW01-e2(0-5ft)" yields the number between
-                                ' the "-e" prefix and "(". A non-soil code such as "MW01-e4"
-                                ' yields everything after the prefix.
-                                If Integer.TryParse(sysSampleCode.Substring(len, sysSampleCode.IndexOf("(", len) - len), temp) Then
+                                ' the "-e" prefix and "(", or everything after the prefix when
+                                ' it has no "(". A non-soil code such as "MW01-e4" yields
+                                ' everything after the prefix.
+                                If Integer.TryParse(sysSampleCode.Substring(len).Split("("c)(0), temp) Then
                                     If temp > maxSoilNumber Then
                                         maxSoilNumber = temp
                                     End If
@@ -658,10 +659,10 @@ Partial Public Class MILERENHandler
             Dim sysLocId As String = row.Item("sys_loc_code").ToString
             ' Patterns without '*' match the segment type exactly. Only "*_CAP" acts as a
             ' wildcard.
-            For Each newRow As DataRow In row.Table.Select(String.Format("segment_type like '*_CAP' or " & _
+            For Each newRow As DataRow In row.Table.Select(String.Format("(segment_type like '*_CAP' or " & _
                                                                              "segment_type like 'SOLID_WELL_RISER' or " & _
                                                                              "segment_type like 'PROTECTIVE_COVER' or " & _
-                                                                             "segment_type like 'SCREEN'  and sys_loc_code='{0}'", _
+                                                                             "segment_type like 'SCREEN')  and sys_loc_code='{0}'", _
                                                                              sysLocId.Replace("'", "''")))
                 'newRow is an existing row other that the current row (e.Row), so it should be a row that has been changed
                 If (newRow.Equals(e.Row) = False) Then

@@ -30,6 +30,8 @@ Partial Public Class MILERENHandler
                 ' The cast requires Lookup to be a DataView. The filter keeps only codes paired
                 ' with this row's segment type.
                 CType(materialTypeCode.Lookup, DataView).RowFilter = rowfilter
+            Else
+                CType(materialTypeCode.Lookup, DataView).RowFilter = String.Empty
             End If
         ElseIf e.cell.column.key.equals("segment_type") Then
             Dim material_type_code As String = e.cell.row.cells.item("material_type_code").text
@@ -44,6 +46,8 @@ Partial Public Class MILERENHandler
                 If rowfilter.EndsWith("or") Then rowfilter = rowfilter.Substring(0, rowfilter.LastIndexOf("or"))
 
                 CType(segmentType.Lookup, DataView).RowFilter = rowfilter
+            Else
+                CType(segmentType.Lookup, DataView).RowFilter = String.Empty
             End If
         End If
     End Sub

@@ -112,7 +112,7 @@ Partial Public Class MILERENHandler
                 '' Safely try to get/verift the file exists and can be read
                 Try
                     ' A file longer than Integer.MaxValue bytes fails here. Like any read failure
-                    ' it is swallowed, and content keeps its earlier value.
+                    ' it is swallowed, and content is cleared so no stale content stays.
                     Dim bytes(CInt(fs.Length) - 1) As Byte
 
                     ' Read bytes from file
@@ -122,7 +122,7 @@ Partial Public Class MILERENHandler
                     eddRow("content").value = Convert.ToBase64String(bytes)
 
                 Catch exc As Exception
-
+                    eddRow("content").value = DBNull.Value
                 Finally
                     ' Close file stream
                     fs.Close()

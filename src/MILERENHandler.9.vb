@@ -622,12 +622,10 @@ Partial Public Class MILERENHandler
                 End If
             Next
         Catch ex As Exception
-            ' The error is shown but not rethrown, so the caller still receives a data set.
-            EarthSoft.Common.Message.Show(ex)
+            ' The error is rethrown, so the caller shows it and loads nothing from a partial split.
+            Throw
         End Try
 
-        ' This runs even after an exception in the split, so the tables may hold only the columns
-        ' and rows built before the failure.
         ds.Tables.Add(SelectDistinct(sampleTable, New String() {"sys_sample_code"}))
         ' LoadSuperset looks these tables up by the names "sample", "results" and "batch", so each
         ' table added here is renamed to match.

@@ -2,6 +2,7 @@ Partial Class SignSubmit
   Inherits System.Windows.Forms.Form
 
   Friend WithEvents StatusStrip As System.Windows.Forms.StatusStrip
+  Friend WithEvents lblStatus As System.Windows.Forms.ToolStripStatusLabel
 
   'Form overrides dispose to clean up the component list.
   Protected Overrides Sub Dispose(ByVal disposing As Boolean)
@@ -48,6 +49,7 @@ Partial Class SignSubmit
     Me.lblSubmitURL = New System.Windows.Forms.Label
     Me.cbSubmitURL = New System.Windows.Forms.ComboBox
     Me.StatusStrip = New System.Windows.Forms.StatusStrip
+    Me.lblStatus = New System.Windows.Forms.ToolStripStatusLabel
     Me.SuspendLayout()
     '
     'lblUsername
@@ -158,15 +160,16 @@ Partial Class SignSubmit
     'cbSubmitURL
     '
     Me.cbSubmitURL.FormattingEnabled = True
-    Me.cbSubmitURL.Items.AddRange(New Object() {"http://edp-submit.example/edpSubmit.asmx"})
+    Me.cbSubmitURL.Items.AddRange(New Object() {"https://edp-submit.example/edpSubmit.asmx"})
     Me.cbSubmitURL.Location = New System.Drawing.Point(89, 136)
     Me.cbSubmitURL.Name = "cbSubmitURL"
     Me.cbSubmitURL.Size = New System.Drawing.Size(210, 21)
     Me.cbSubmitURL.TabIndex = 5
-    Me.cbSubmitURL.Text = "http://edp-submit.example/edpSubmit.asmx"
+    Me.cbSubmitURL.Text = "https://edp-submit.example/edpSubmit.asmx"
     '
     'StatusStrip
     '
+    Me.StatusStrip.Items.AddRange(New System.Windows.Forms.ToolStripItem() {Me.lblStatus})
     Me.StatusStrip.Location = New System.Drawing.Point(0, 228)
     Me.StatusStrip.Name = "StatusStrip"
     Me.StatusStrip.Size = New System.Drawing.Size(311, 22)

@@ -93,7 +93,7 @@ Public Class SignSubmit
           End With
           If sfd.FileName.Length > 0 Then
             Dim dataFile As String = sfd.FileName
-            If IO.Path.GetExtension(dataFile).ToLower <> ".zip" Then
+            If IO.Path.GetExtension(dataFile).ToLower <> ".zip" AndAlso IO.Path.GetExtension(dataFile).ToLower <> ".edd" Then
               dataFile = dataFile + ".zip"
             End If
             If EddSource.SignAndSave(dataFile, UserName, HashedPwd) Then
@@ -115,7 +115,8 @@ Public Class SignSubmit
       Message.Show(ex)
     Finally
       Cursor.Current = Cursors.Default
-      StatusStrip.Text = String.Empty
+      lblStatus.Text = String.Empty
+      sfd.Dispose()
     End Try
   End Sub
 
@@ -127,14 +128,14 @@ Public Class SignSubmit
       End If
 
       Dim edpSubmit As edpSubmit = EddSource.CustomHandler.edpSubmit
-      StatusStrip.Text = "Authentication ...."
+      lblStatus.Text = "Authentication ...."
       Application.DoEvents()
       Dim token As String = edpSubmit.authenticateUser(UserName, Pwd)
       If String.IsNullOrEmpty(token) Then
         Message.Show("Your Username and Password were not accepted by the server.  Please try again.", Message.Type.Information, "", MessageBoxButtons.OK, MessageBoxDefaultButton.Button1)
         Return
       End If
-      StatusStrip.Text = "Packaging EDD ..."
+      lblStatus.Text = "Packaging EDD ..."
       Application.DoEvents()
 
       Dim ms As New System.IO.MemoryStream
@@ -144,7 +145,7 @@ Public Class SignSubmit
       End If
 
 
-      StatusStrip.Text = "Sending EDD ..."
+      lblStatus.Text = "Sending EDD ..."
       Application.DoEvents()
 
       Dim EddData As Byte() = ms.ToArray()
@@ -179,12 +180,12 @@ Public Class SignSubmit
       Message.Show(ex.Message, Message.Type.Information, "", MessageBoxButtons.OK, MessageBoxDefaultButton.Button1)
     Finally
       Cursor.Current = Cursors.Default
-      StatusStrip.Text = String.Empty
+      lblStatus.Text = String.Empty
     End Try
   End Sub
 
   Private Sub Sign_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Load
-    StatusStrip.Text = String.Empty
+    lblStatus.Text = String.Empty
 
     Dim currUser As CurrentUser = CurrentUser.GetCurrentUser()
     Dim KeyPrefix As String = EddSource.Schema.Id

@@ -24,6 +24,11 @@ Public Class GridTests
         Assert.Equal({"PVC", "PVC", "SS"}, Choices("material_type_code"))
         edd.Handler.Grid_BeforeCellListDropDown(Nothing, Cell(row, "segment_type"), New GridHost(edd.Efd))
         Assert.Equal({"SCREEN", "SCREEN", "SOLID_WELL_RISER"}, Choices("segment_type"))
+
+        edd.Handler.Grid_BeforeCellListDropDown(Nothing, Cell(blank, "material_type_code"), New GridHost(edd.Efd))
+        Assert.Equal({"BENTONITE", "PVC", "PVC", "SAND", "SS"}, Choices("material_type_code"))
+        edd.Handler.Grid_BeforeCellListDropDown(Nothing, Cell(blank, "segment_type"), New GridHost(edd.Efd))
+        Assert.Equal({"FILTER_PACK", "SCREEN", "SCREEN", "SEAL", "SOLID_WELL_RISER"}, Choices("segment_type"))
     End Sub
 
     <Theory>

@@ -121,6 +121,8 @@ Public Class RuleTests
         second("parent_sample_code") = "S1"
         second("result_value") = "1.2"
         Assert.Equal(0, edd.Count(second))
+        first("parent_sample_code") = DBNull.Value
+        Assert.False(edd.Has(first, "parent_sample_code", EddErrors.MatchesParentFromOtherTables))
     End Sub
 
     <Fact>

@@ -89,6 +89,7 @@ Public Class SignSubmitTests
         For n As Integer = 1 To 300
             edd.Add("EPAR2SMP_v1", "sys_sample_code=" & Guid.NewGuid().ToString("N"), "sample_type_code=N", "sys_loc_code=" & Guid.NewGuid().ToString("N"))
         Next
+        Assert.StartsWith("https://", Find(Of ComboBox)("cbSubmitURL").Text)
         Find(Of ComboBox)("cbSubmitURL").Text = StartServer()
         FillIn("secret")
         Find(Of CheckBox)("chkSavePassword").Checked = True
