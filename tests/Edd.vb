@@ -33,3 +33,20 @@ Public Class Edd
         Return If(Handler.Errors.TryGetValue(row, codes), codes.Count, 0)
     End Function
 End Class
+
+''' <summary>Answers the file dialog with the given title, once it opens, by typing fileName and
+''' pressing its button.</summary>
+Public Module FileDialogs
+    Public Sub AnswerFileDialog(title As String, button As String, fileName As String)
+        Dim timer As New Windows.Forms.Timer With {.Interval = 300}
+        AddHandler timer.Tick,
+            Sub()
+                Dim dialog As Windows.Forms.Form = Windows.Forms.Application.OpenForms.Cast(Of Windows.Forms.Form).FirstOrDefault(Function(f) f.Text = title)
+                If dialog Is Nothing Then Return
+                timer.Stop()
+                dialog.Controls.OfType(Of Windows.Forms.ComboBox).First(Function(c) c.DropDownStyle = Windows.Forms.ComboBoxStyle.DropDown).Text = fileName
+                dialog.Controls.OfType(Of Windows.Forms.Button).First(Function(b) b.Text = button).PerformClick()
+            End Sub
+        timer.Start()
+    End Sub
+End Module

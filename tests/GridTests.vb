@@ -1,5 +1,3 @@
-Imports System.Windows.Forms
-
 ''' <summary>J9, J10 and J11: the grid events, with the host's grid and object stood in.</summary>
 Public Class GridTests
     Private ReadOnly edd As New Edd()
@@ -54,20 +52,6 @@ Public Class GridTests
         Assert.Equal(0, edd.Count(row) + edd.Count(well))
     End Sub
 
-    ''' <summary>Answers the file dialog that the cell button opens with the given file.</summary>
-    Private Sub PickFile(fileName As String)
-        Dim timer As New Timer With {.Interval = 300}
-        AddHandler timer.Tick,
-            Sub()
-                Dim picker As Form = Application.OpenForms.Cast(Of Form).FirstOrDefault(Function(f) f.Text = "Select File")
-                If picker Is Nothing Then Return
-                timer.Stop()
-                picker.Controls.OfType(Of ComboBox).First(Function(c) c.DropDownStyle = ComboBoxStyle.DropDown).Text = fileName
-                picker.Controls.OfType(Of Button).First(Function(b) b.Text = "Open").PerformClick()
-            End Sub
-        timer.Start()
-    End Sub
-
     <Theory>
     <InlineData(".pdf", "PDF")>
     <InlineData(".xyz", ".xyz")>
@@ -76,7 +60,7 @@ Public Class GridTests
         File.WriteAllText(pdf, "%PDF-1.4")
         Dim row As DataRow = edd.Add("Files_v1", "file_name=old.txt")
 
-        PickFile(pdf)
+        AnswerFileDialog("Select File", "Open", pdf)
         edd.Handler.Grid_ClickCellButton(Nothing, Cell(row, "file_name"), New GridHost(edd.Efd))
 
         Assert.Equal(Path.GetFileName(pdf), row("file_name"))

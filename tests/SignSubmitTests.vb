@@ -66,16 +66,7 @@ Public Class SignSubmitTests
     Public Sub SaveWritesTheSignedEddWhereTheSaveDialogSays()
         FillIn("secret")
         Dim name As String = Path.Combine(Directory.CreateDirectory(inbox).FullName, "signed")
-        Dim timer As New Timer With {.Interval = 300}
-        AddHandler timer.Tick,
-            Sub()
-                Dim saver As Form = Application.OpenForms.Cast(Of Form).FirstOrDefault(Function(f) f.Text = "Save Data File As")
-                If saver Is Nothing Then Return
-                timer.Stop()
-                saver.Controls.OfType(Of ComboBox).First(Function(c) c.DropDownStyle = ComboBoxStyle.DropDown).Text = name
-                saver.Controls.OfType(Of Button).First(Function(b) b.Text = "Save").PerformClick()
-            End Sub
-        timer.Start()
+        AnswerFileDialog("Save Data File As", "Save", name)
 
         Assert.Equal("EDD Signed and Saved", Click("btnSave"))
         Assert.True(File.Exists(name & ".zip"))
