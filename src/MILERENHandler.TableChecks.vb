@@ -284,9 +284,9 @@ Partial Public Class MILERENHandler
         With e.Row
             ' Only sample type "N" requires a location, and the comparison ignores case.
             If (Not (.Item("sample_type_code") Is System.DBNull.Value) AndAlso (EarthSoft.Common.Utilities.String.ToUpper((.Item("sample_type_code"))) = "N") AndAlso (.Item("sys_loc_code") Is System.DBNull.Value)) Then
-                AddError(e.Row, e.Row.Table.Columns("sys_loc_code"), CType(8, EarthSoft.EDP.EddErrors))
+                AddError(e.Row, e.Row.Table.Columns("sys_loc_code"), EarthSoft.EDP.EddErrors.ERR08)
             Else
-                RemoveError(e.Row, e.Row.Table.Columns("sys_loc_code"), CType(8, EarthSoft.EDP.EddErrors))
+                RemoveError(e.Row, e.Row.Table.Columns("sys_loc_code"), EarthSoft.EDP.EddErrors.ERR08)
             End If
         End With
     End Sub
@@ -328,9 +328,9 @@ Partial Public Class MILERENHandler
             ' The sample type is upper-cased before the lookup, and StringCollection.Contains is
             ' case-sensitive. The collection must therefore hold upper-case codes.
             If (.Item("parent_sample_code") Is System.DBNull.Value AndAlso Not (.Item("sample_type_code") Is System.DBNull.Value) AndAlso sampleTypeCode_for_ERR21.Contains((.Item("sample_type_code")).ToUpper())) Then
-                AddError(e.Row, e.Row.Table.Columns("parent_sample_code"), CType(10, EarthSoft.EDP.EddErrors))
+                AddError(e.Row, e.Row.Table.Columns("parent_sample_code"), EarthSoft.EDP.EddErrors.ERR10)
             Else
-                RemoveError(e.Row, e.Row.Table.Columns("parent_sample_code"), CType(10, EarthSoft.EDP.EddErrors))
+                RemoveError(e.Row, e.Row.Table.Columns("parent_sample_code"), EarthSoft.EDP.EddErrors.ERR10)
             End If
         End With
     End Sub
@@ -342,9 +342,9 @@ Partial Public Class MILERENHandler
                Not (.IsNull("result_type_code")) AndAlso _
                        ((EarthSoft.Common.Utilities.String.ToUpper((.Item("result_type_code"))) = "TRG") Or _
                        (EarthSoft.Common.Utilities.String.ToUpper((.Item("result_type_code"))) = "TIC")) Then
-                AddError(e.Row, e.Row.Table.Columns("detect_flag"), CType(6, EarthSoft.EDP.EddErrors))
+                AddError(e.Row, e.Row.Table.Columns("detect_flag"), EarthSoft.EDP.EddErrors.ERR06)
             Else
-                RemoveError(e.Row, e.Row.Table.Columns("detect_flag"), CType(6, EarthSoft.EDP.EddErrors))
+                RemoveError(e.Row, e.Row.Table.Columns("detect_flag"), EarthSoft.EDP.EddErrors.ERR06)
             End If
         End With
     End Sub
@@ -361,9 +361,9 @@ Partial Public Class MILERENHandler
                      result_type_code = "TIC" OrElse _
                      result_type_code = "SC") AndAlso
                     .IsNull("reporting_detection_limit") Then
-                AddError(e.Row, e.Row.Table.Columns("detect_flag"), CType(5, EarthSoft.EDP.EddErrors))
+                AddError(e.Row, e.Row.Table.Columns("detect_flag"), EarthSoft.EDP.EddErrors.ERR05)
             Else
-                RemoveError(e.Row, e.Row.Table.Columns("detect_flag"), CType(5, EarthSoft.EDP.EddErrors))
+                RemoveError(e.Row, e.Row.Table.Columns("detect_flag"), EarthSoft.EDP.EddErrors.ERR05)
             End If
         End With
     End Sub
