@@ -64,7 +64,7 @@ Partial Public Class MILERENHandler
         ofd.Title = "Select File"
         ofd.Filter = "All Files (*.*)|*.*|PDF Files (*.pdf)|*.pdf|Image Files (*.jpg; *jpeg; *.bmp; *.png; *.gif)|*.jpg; *.jpeg; *.bmp; *.png; *.gif"
 
-        ' The flag lets PopulatedFileFields run only after a file was chosen. It is reset once the
+        ' The flag lets PopulateFileFields run only after a file was chosen. It is reset once the
         ' fields are filled.
         If ofd.ShowDialog <> DialogResult.Cancel Then
             _ButtonClicked = True
@@ -73,13 +73,13 @@ Partial Public Class MILERENHandler
             e.Cell.Value = Path.GetFileName(ofd.FileName)
 
             '' Populate other columns of grid
-            PopulatedFileFields(e, ofd.FileName)
+            PopulateFileFields(e, ofd.FileName)
 
         End If
 
     End Sub
 
-    Private Sub PopulatedFileFields(ByVal e As Object, filename As String)
+    Private Sub PopulateFileFields(ByVal e As Object, filename As String)
         If _ButtonClicked Then
             Dim eddRow As Object = e.cell.row.cells
 
@@ -150,7 +150,7 @@ Partial Public Class MILERENHandler
     ''' Holds the test id last returned: an existing test_id, or -1 to ask for a new one. It is
     ''' reused while the key matches _lastTestKey.
     ''' </summary>
-    Private _pendingRowCount As Integer
+    Private _lastTestId As Integer
 
     Private _lastTestKey As TestAlternateKey
 
@@ -236,21 +236,21 @@ Partial Public Class MILERENHandler
                 ' This is done to avoid sql/vb date format interpretation issues
                 testView.RowFilter = testFilter.ToString
                 If testView.Count > 0 Then
-                    _pendingRowCount = testView(0)("test_id") ' Return an already-existing Test_ID
+                    _lastTestId = testView(0)("test_id") ' Return an already-existing Test_ID
                 Else
 
-                    _pendingRowCount = -1 ' Return a newly-requested Test_ID
+                    _lastTestId = -1 ' Return a newly-requested Test_ID
                 End If
             End If
         Catch ex As Exception
 
             ' Any failure while building the key or filtering yields -1, so a new test is
             ' requested rather than the import stopping.
-            _pendingRowCount = -1 ' Return a newly-requested Test_ID
+            _lastTestId = -1 ' Return a newly-requested Test_ID
 
         End Try
 
-        Return _pendingRowCount
+        Return _lastTestId
 
     End Function
 

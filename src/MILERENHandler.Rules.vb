@@ -352,26 +352,25 @@ Partial Public Class MILERENHandler
     Private Sub EDGE_ERR01(ByVal e As DataColumnChangeEventArgs)
 
         If IsEdge Then
-            Dim edas As DataRow = e.Row
+            Dim row As DataRow = e.Row
             Dim result_value As Double
             Try
                 'MDRL in the dt_action_level_parameter table for an AL code is the "Warning Detection Limit" for EDGE.
 
                 'If any of these are missing or have empty values, then can't make the comparison, so this check doesn't need to run
                 If Not _formatDefinition.package.Tables.Contains("dt_action_level_parameter") OrElse Not _formatDefinition.package.Tables.Contains("rt_unit_conversion_factor") _
-                    OrElse _formatDefinition.package.Tables("dt_action_level_parameter").Rows.Count = 0 OrElse actionLevelsList.Count = 0 OrElse edas.IsNull("cas_rn") OrElse edas.IsNull("result_value") OrElse edas.IsNull("result_unit") _
-                    OrElse Not Double.TryParse(edas.Item("result_value").ToString(), result_value) Then
+                    OrElse _formatDefinition.package.Tables("dt_action_level_parameter").Rows.Count = 0 OrElse actionLevelsList.Count = 0 OrElse row.IsNull("cas_rn") OrElse row.IsNull("result_value") OrElse row.IsNull("result_unit") _
+                    OrElse Not Double.TryParse(row.Item("result_value").ToString(), result_value) Then
                     ' The warning check cannot run if a lookup table is missing or empty, if there
                     ' are no action levels, or if cas_rn, result_value or result_unit is null or
                     ' non-numeric. In those cases any earlier flag is cleared.
                     RemoveError(e.Row, e.Row.Table.Columns("result_value"), EddErrors.DataValueOutOfRange)
                 Else
-                    Dim cas_rn As String = edas.Item("cas_rn").ToString().Trim()
+                    Dim cas_rn As String = row.Item("cas_rn").ToString().Trim()
 
-                    Dim result_unit As String = edas.Item("result_unit").ToString().Trim()
-                    ' Despite its name, this holds the row's location code. Each action level's
-                    ' Location is compared against it without regard to case.
-                    Dim sys_sample_code As String = edas.Item("sys_loc_code").ToString().Trim()
+                    Dim result_unit As String = row.Item("result_unit").ToString().Trim()
+                    ' Each action level's Location is compared against it without regard to case.
+                    Dim sys_loc_code As String = row.Item("sys_loc_code").ToString().Trim()
 
                     'Get correct action level code
                     Dim hasMoreThanOneActionLevel = False
@@ -383,9 +382,9 @@ Partial Public Class MILERENHandler
 
                     Dim actionLevelCode As String = String.Empty
                     If hasMoreThanOneActionLevel Then
-                        If sys_sample_code <> String.Empty Then
+                        If sys_loc_code <> String.Empty Then
                             For Each iAL As ActionLevel In actionLevelsList
-                                If iAL.Location.ToUpper() = sys_sample_code.ToUpper() Then
+                                If iAL.Location.ToUpper() = sys_loc_code.ToUpper() Then
                                     actionLevelCode = iAL.Code
                                     Exit For
                                 End If
