@@ -111,18 +111,18 @@ Partial Public Class MILERENHandler
                                     ' second gives 5 (counted). A zero resultValue2 gives Infinity
                                     ' or NaN rather than an exception, and neither is below the
                                     ' level.
-                                    If Math.Abs((resultValue1 - resultValue2) / (resultValue2) * 100) < Double.Parse(actionLevel) Then
+                                    If Math.Abs((resultValue1 - resultValue2) / (resultValue2) * 100) < actionLevel Then
                                         nSelectedRows += 1
                                     End If
                                 ElseIf actionLevelNote.ToLower.Contains("%") And actionLevelNote.ToLower.Contains("<") Then
                                     ' A note holding both "%" and "<" also counts a value whose
                                     ' own magnitude is below the level.
-                                    If Math.Abs((resultValue1 - resultValue2) / (resultValue2) * 100) < Double.Parse(actionLevel) Or Math.Abs(resultValue2) < Double.Parse(actionLevel) Then
+                                    If Math.Abs((resultValue1 - resultValue2) / (resultValue2) * 100) < actionLevel Or Math.Abs(resultValue2) < actionLevel Then
                                         nSelectedRows += 1
                                     End If
                                 Else
                                     '--- Action Level is a numerical value
-                                    If Math.Abs(resultValue2 - resultValue1) < Double.Parse(actionLevel) Then
+                                    If Math.Abs(resultValue2 - resultValue1) < actionLevel Then
                                         nSelectedRows += 1
                                     End If
                                 End If
@@ -237,12 +237,12 @@ Partial Public Class MILERENHandler
                                     ' 24 is 2 × 12, giving the radius in feet. For example, 10 ft
                                     ' of water in a 2 in well is 10 × π × (1/12)² ≈ 0.218 ft³, or
                                     ' 1.63 gal.
-                                    well_volume = length_of_water_column * Math.PI * (CDec(well_diameter / 24) ^ 2)
+                                    well_volume = length_of_water_column * Math.PI * ((well_diameter / 24) ^ 2)
                                 Case "ft", "feet", "ft."
-                                    well_volume = length_of_water_column * Math.PI * (CDec(well_diameter / 2) ^ 2)
+                                    well_volume = length_of_water_column * Math.PI * ((well_diameter / 2) ^ 2)
                                 Case "cm", "centimeter", "cm."
                                     ' 61 is about 2 × 30.48 cm per foot.
-                                    well_volume = length_of_water_column * Math.PI * (CDec(well_diameter / 61) ^ 2)
+                                    well_volume = length_of_water_column * Math.PI * ((well_diameter / 61) ^ 2)
                                 Case "m", "meter", "m."
                                     ' 0.61 is about 2 × 0.3048 m per foot.
                                     well_volume = length_of_water_column * Math.PI * ((well_diameter / 0.61) ^ 2)
@@ -275,9 +275,9 @@ Partial Public Class MILERENHandler
                                 Case "ft", "feet", "ft."
                                     well_volume = length_of_water_column * Math.PI * ((well_diameter / 6.56) ^ 2)
                                 Case "cm", "centimeter", "cm."
-                                    well_volume = length_of_water_column * Math.PI * (CDec(well_diameter / 200) ^ 2)
+                                    well_volume = length_of_water_column * Math.PI * ((well_diameter / 200) ^ 2)
                                 Case "m", "meter", "m."
-                                    well_volume = length_of_water_column * Math.PI * (CDec(well_diameter / 2) ^ 2)
+                                    well_volume = length_of_water_column * Math.PI * ((well_diameter / 2) ^ 2)
                             End Select
 
                             If Not dr.IsNull("purge_vol_unit") Then
@@ -304,8 +304,7 @@ Partial Public Class MILERENHandler
                     If well_volume < 9999999 Then
                         ' The stored text is cut to 7 characters. For example, 12345.68 is stored
                         ' as "12345.6", while 1.63 is stored as "1.63".
-                        Dim well_volume_string As String = Left(well_volume.ToString, 7)
-                        dr("well_volume") = well_volume_string
+                        dr("well_volume") = Left(well_volume.ToString, 7)
                     Else
                         dr("well_volume") = well_volume '-- Let then nubmer return
                     End If
@@ -335,8 +334,7 @@ Partial Public Class MILERENHandler
 
                     If purge_vol_calc < 9999999 Then
                         ' The same 7-character rule applies as for well_volume.
-                        Dim qfd_volume_calc_string As String = Left(purge_vol_calc.ToString, 7)
-                        dr("purge_vol_calc") = qfd_volume_calc_string
+                        dr("purge_vol_calc") = Left(purge_vol_calc.ToString, 7)
                     Else
                         dr("purge_vol_calc") = purge_vol_calc
                     End If

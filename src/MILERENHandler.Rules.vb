@@ -546,7 +546,7 @@ Partial Public Class MILERENHandler
                         ' handler assigns, and only if it is above the existing highest number.
                         ' Otherwise the highest number plus 1 is used. With e1 and e2 present and
                         ' "{5}", the codes are e5 and then e6.
-                        If Integer.TryParse(tcParameters.ToString, iEC) AndAlso _groundwaterCount = 0 And iEC > maxNOsoil Then
+                        If Integer.TryParse(tcParameters, iEC) AndAlso _groundwaterCount = 0 And iEC > maxNOsoil Then
                             row.Item("sys_sample_code") = String.Format("{0}-e{1}", sampleLocation, iEC)
                             _groundwaterCount = _groundwaterCount + 1
                         Else
@@ -557,7 +557,7 @@ Partial Public Class MILERENHandler
                     If row.Item("sample_matrix_code").ToString.ToUpper = "SO" Then
                         row.Item("sys_sample_code") = String.Format("{0}-e1({1}-{2}{3})", sampleLocation, row.Item("start_depth").ToString, row.Item("end_depth").ToString, row.Item("depth_unit").ToString)
                     Else
-                        If Integer.TryParse(tcParameters.ToString, iEC) Then
+                        If Integer.TryParse(tcParameters, iEC) Then
                             row.Item("sys_sample_code") = String.Format("{0}-e{1}", sampleLocation, iEC)
                         Else
                             row.Item("sys_sample_code") = String.Format("{0}-e1", sampleLocation)
@@ -632,7 +632,7 @@ Partial Public Class MILERENHandler
         If Not IsCommentRow(e.Row) AndAlso IsEdge AndAlso Not row.IsNull("sys_loc_code") AndAlso Not row.IsNull("segment_type") _
            AndAlso (row.Item("segment_type").ToString = segment_PROTECTIVE_COVER) Then
             ' The value is stored as the text "0".
-            row.Item("end_depth") = "0".ToString
+            row.Item("end_depth") = "0"
         End If
     End Sub
 

@@ -157,25 +157,25 @@ Partial Public Class MILERENHandler
     Public Sub AfterDataLoad(ByVal table As EarthSoft.EDP.EddTable)
         IsLoading = False
 
-        If DirectCast(table, DataTable).TableName.ToLower = "files_v1" Then
+        If table.TableName.ToLower = "files_v1" Then
             ' The loop runs backwards so that RemoveAt does not shift rows that have not been
             ' visited yet.
-            For i As Integer = DirectCast(table, DataTable).Rows.Count - 1 To 0 Step -1
-                If DirectCast(table, DataTable).Rows(i)("file_name").ToString.ToLower = "samplecocspm_v1.txt" Then
-                    DirectCast(table, DataTable).Rows.RemoveAt(i)
-                ElseIf DirectCast(table, DataTable).Rows(i)("file_name").ToString.ToLower = "facility_readonly.txt" Then
-                    DirectCast(table, DataTable).Rows.RemoveAt(i)
-                ElseIf DirectCast(table, DataTable).Rows(i)("file_name").ToString.ToLower = "edge_historical.txt" Then
-                    DirectCast(table, DataTable).Rows.RemoveAt(i)
+            For i As Integer = table.Rows.Count - 1 To 0 Step -1
+                If table.Rows(i)("file_name").ToString.ToLower = "samplecocspm_v1.txt" Then
+                    table.Rows.RemoveAt(i)
+                ElseIf table.Rows(i)("file_name").ToString.ToLower = "facility_readonly.txt" Then
+                    table.Rows.RemoveAt(i)
+                ElseIf table.Rows(i)("file_name").ToString.ToLower = "edge_historical.txt" Then
+                    table.Rows.RemoveAt(i)
                 End If
             Next
         End If
 
         ' The helper tables are emptied after loading, so their rows are not carried forward.
-        If DirectCast(table, DataTable).TableName.ToLower = "edge_historical" Or _
-            DirectCast(table, DataTable).TableName.ToLower = "facility_readonly" Then
-            For i As Integer = DirectCast(table, DataTable).Rows.Count - 1 To 0 Step -1
-                DirectCast(table, DataTable).Rows.RemoveAt(i)
+        If table.TableName.ToLower = "edge_historical" Or _
+            table.TableName.ToLower = "facility_readonly" Then
+            For i As Integer = table.Rows.Count - 1 To 0 Step -1
+                table.Rows.RemoveAt(i)
             Next
         End If
     End Sub
