@@ -10,7 +10,7 @@ Imports EarthSoft.Common.Win
 Partial Public Class MILERENHandler : Inherits EddCustomHandler
 
 
-#Region "Startup Events"
+#Region "Grid Events"
     ''' <summary>
     ''' Re-runs update logic on cells in the same row that depend on the edited one; columns with no
     ''' Case do nothing. e and edp are Object, so their members bind at run time, and a misspelled

@@ -126,7 +126,7 @@ Partial Public Class MILERENHandler
     ' Version 1.2.0
     '   - First gamma release
 
-#Region "Streams"
+#Region "Fields"
 
     Private m_Url As String = ""
     Private m_programCodes As New DataSet
